@@ -1,0 +1,41 @@
+''' <summary>
+''' Adds to and removes from the class's CLSID key the entries that make a COM container treat
+''' the class as an ActiveX control.
+''' </summary>
+Friend Module ComRegistration
+
+    ' OLEMISC_RECOMPOSEONRESIZE Or OLEMISC_INSIDEOUT Or OLEMISC_ACTIVATEWHENVISIBLE Or
+    ' OLEMISC_SETCLIENTSITEFIRST
+    Private Const MiscStatus As Integer = 131457
+
+    Private Function ClsidKeyName(ByVal t As Type) As String
+        Return "CLSID\" & t.GUID.ToString("B").ToUpper()
+    End Function
+
+    Friend Sub RegisterControl(ByVal t As Type)
+        ' A COM assembly's GuidAttribute is its type library id.
+        Dim typeLib As GuidAttribute = CType(Attribute.GetCustomAttribute(t.Assembly, GetType(GuidAttribute)), GuidAttribute)
+        Dim version As Version = t.Assembly.GetName().Version
+
+        Using clsid As RegistryKey = Registry.ClassesRoot.CreateSubKey(ClsidKeyName(t))
+            clsid.CreateSubKey("Control").Close()
+            Using misc As RegistryKey = clsid.CreateSubKey("MiscStatus")
+                misc.SetValue("", MiscStatus.ToString())
+                misc.CreateSubKey("1").SetValue("", MiscStatus.ToString())
+            End Using
+            clsid.CreateSubKey("TypeLib").SetValue("", New Guid(typeLib.Value).ToString("B").ToUpper())
+            clsid.CreateSubKey("Version").SetValue("", version.Major & "." & version.Minor)
+        End Using
+    End Sub
+
+    Friend Sub UnregisterControl(ByVal t As Type)
+        Using clsid As RegistryKey = Registry.ClassesRoot.OpenSubKey(ClsidKeyName(t), True)
+            If clsid Is Nothing Then Return
+            clsid.DeleteSubKey("Control", False)
+            clsid.DeleteSubKeyTree("MiscStatus", False)
+            clsid.DeleteSubKey("TypeLib", False)
+            clsid.DeleteSubKey("Version", False)
+        End Using
+    End Sub
+
+End Module
