@@ -995,7 +995,7 @@ Public Class InteropConvert
         End Try
 
         ' Parses the same way as GetTTSubtitles, but every tag is looked up by its "tt:"-prefixed
-        ' name.
+        ' name; br and span children, here and in ReadSpan, are matched by their local name.
         Dim StyleNodes As XmlNodeList = xmlDoc.GetElementsByTagName("tt:style")
         Dim Styles(StyleNodes.Count - 1) As theStyles
         For i As Integer = 0 To StyleNodes.Count - 1
@@ -1055,7 +1055,7 @@ Public Class InteropConvert
             If subtitles(subIndex).hAlign = "" Then subtitles(subIndex).hAlign = "center"
             If subtitles(subIndex).vAlign = "" Then subtitles(subIndex).vAlign = "after"
             For Each aNode As XmlNode In xNode.ChildNodes
-                Select Case aNode.Name
+                Select Case aNode.LocalName
                     Case "br"
                         sb.AppendLine()
                     Case "span"
@@ -1117,7 +1117,7 @@ Public Class InteropConvert
 
         If innerNode.HasChildNodes Then
             For Each aNode As XmlNode In innerNode.ChildNodes
-                Select Case aNode.Name
+                Select Case aNode.LocalName
                     Case "br"
                         sb.AppendLine()
                     Case "span"
