@@ -1585,7 +1585,7 @@ Public Class InteropConvert
     End Sub
 
     Public Sub BackupList()
-        backupShortcutList = shortcutList
+        backupShortcutList = shortcutList.ConvertAll(Function(s) New Shortcut With {.Ctrl = s.Ctrl, .Shift = s.Shift, .Alt = s.Alt, .Key = s.Key, .Action = s.Action, .KeyName = s.KeyName, .Assigned = s.Assigned})
     End Sub
 
     Public Sub RestoreList()
