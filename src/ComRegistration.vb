@@ -17,15 +17,13 @@ Friend Module ComRegistration
         Dim typeLib As GuidAttribute = CType(Attribute.GetCustomAttribute(t.Assembly, GetType(GuidAttribute)), GuidAttribute)
         Dim version As Version = t.Assembly.GetName().Version
 
-        Using clsid As RegistryKey = Registry.ClassesRoot.CreateSubKey(ClsidKeyName(t))
-            clsid.CreateSubKey("Control").Close()
-            Using misc As RegistryKey = clsid.CreateSubKey("MiscStatus")
-                misc.SetValue("", MiscStatus.ToString())
-                misc.CreateSubKey("1").SetValue("", MiscStatus.ToString())
-            End Using
-            clsid.CreateSubKey("TypeLib").SetValue("", New Guid(typeLib.Value).ToString("B").ToUpper())
-            clsid.CreateSubKey("Version").SetValue("", version.Major & "." & version.Minor)
-        End Using
+        Dim clsid As String = Registry.ClassesRoot.Name & "\" & ClsidKeyName(t)
+
+        Registry.ClassesRoot.CreateSubKey(ClsidKeyName(t) & "\Control").Close()
+        Registry.SetValue(clsid & "\MiscStatus", "", MiscStatus.ToString())
+        Registry.SetValue(clsid & "\MiscStatus\1", "", MiscStatus.ToString())
+        Registry.SetValue(clsid & "\TypeLib", "", New Guid(typeLib.Value).ToString("B").ToUpper())
+        Registry.SetValue(clsid & "\Version", "", version.Major & "." & version.Minor)
     End Sub
 
     Friend Sub UnregisterControl(ByVal t As Type)
