@@ -253,7 +253,7 @@ Public Class InteropConvert
     ''' character.
     ''' </summary>
     Public Function CharsetTextToUnicode(ByVal text As String, ByVal encoding As Integer) As String
-        If text.Length = 0 Then Return ""
+        If Len(text) = 0 Then Return ""
 
         If text = Nothing Then Return ""
 
@@ -444,8 +444,8 @@ Public Class InteropConvert
         If IsAllUpper(szInput) = True Then Return False
 
         ' Converting Environment.NewLine to a Char keeps only its first character, CR. Lines are
-        ' therefore split at CR, and any LF stays at the start of the next piece, where Trim below
-        ' drops it from the count.
+        ' therefore split at CR, and any LF stays at the start of the next piece, where the dash test
+        ' skips it and Trim below drops it from the count.
         Dim lines() As String = szInput.Split(New Char() {Environment.NewLine}, StringSplitOptions.None)
 
         If lines.Length < 2 Then
@@ -454,7 +454,7 @@ Public Class InteropConvert
         End If
 
         For Each tempstring As String In lines
-            If tempstring.StartsWith("-") Then
+            If tempstring.TrimStart(ControlChars.Lf).StartsWith("-") Then
                 'Line starts with '-' so is not applicable, should be false
                 Return False
             End If
@@ -1094,8 +1094,9 @@ Public Class InteropConvert
                 sb.Append("<")
             End If
             typeStyle = innerNode.Attributes.GetNamedItem("style")
-            If typeStyle IsNot Nothing Then
-                ' A style id not among the loaded styles counts as not italic.
+            If typeStyle IsNot Nothing AndAlso Not hasItalic Then
+                ' A style id not among the loaded styles counts as not italic. A span already
+                ' italic by its fontStyle keeps its one opening marker.
                 hasItalic = GetStyleItalic(typeStyle.Value, styles)
                 If hasItalic Then
                     sb.Append("<")

@@ -30,6 +30,7 @@ Public Class TextTests
         Assert.Equal("é", ctl.CharsetTextToUnicode("é", 1))
         Assert.Equal("", ctl.UnicodeToCharsetText("", 128))
         Assert.Equal("", ctl.CharsetTextToUnicode("", 128))
+        Assert.Equal("", ctl.CharsetTextToUnicode(Nothing, 128))
     End Sub
 
     <Fact>
