@@ -281,7 +281,6 @@ Public Class InteropConvert
         Dim convertedBytes As Byte() = System.Text.Encoding.Convert(System.Text.Encoding.Unicode, encCharset, unicodeBytes)
 
         Dim encDefault As System.Text.Encoding = System.Text.Encoding.GetEncoding(0)
-        Dim result As String = encDefault.GetString(convertedBytes)
         Return encDefault.GetString(convertedBytes)
     End Function
 
@@ -433,8 +432,7 @@ Public Class InteropConvert
     Public Function GetLastWord(ByVal szText As String) As String
         ' Same precondition as GetFirstWord; the last word sits at words.Length - 1.
         Dim words() As String = szText.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
-        Dim lastWordOrdinal As Integer = words.Length
-        Return words(lastWordOrdinal - 1)
+        Return words(words.Length - 1)
     End Function
 
     Public Function FitsOnOneLine(ByVal szInput As String, ByVal maxChars As Integer) As Boolean
@@ -681,11 +679,9 @@ Public Class InteropConvert
             Return szInput
         End If
 
-        Dim Str2 As String
         ' Markers become spaces, and RemoveAllExtraSpaces then trims and collapses them: "<Hi>
         ' there" gives "Hi there". The result also gets that method's CR to CRLF line handling.
-        Str2 = szInput.Replace("<", " ").Replace(">", " ")
-        Return RemoveAllExtraSpaces(Str2)
+        Return RemoveAllExtraSpaces(szInput.Replace("<", " ").Replace(">", " "))
     End Function
 
     Public Property Filename() As String
@@ -767,7 +763,7 @@ Public Class InteropConvert
 
         Try
             Using RawStream As New FileStream(textFile, FileMode.Open, FileAccess.Read)
-                Dim x As Integer = RawStream.Read(BOM, 0, 2)
+                RawStream.Read(BOM, 0, 2)
             End Using
 
             If BOM(0) = 255 And BOM(1) = 254 Then Return 1 ' Unicode
@@ -787,12 +783,9 @@ Public Class InteropConvert
         Dim encoding As System.Text.Encoding
         encoding = System.Text.Encoding.GetEncoding(encodingCodePage)
 
-        Dim contents As String = ""
-
         Try
             Using streamReader As StreamReader = New StreamReader(fileName, encoding)
-                contents = streamReader.ReadToEnd()
-                Return contents
+                Return streamReader.ReadToEnd()
             End Using
         Catch ex As Exception
             Return ""
@@ -814,10 +807,8 @@ Public Class InteropConvert
     ''' default.
     ''' </summary>
     Public Function GetCodePageFromName(ByVal encodingName As String) As Integer
-        Dim iResult As Integer = 0
         Dim item As EncodingInfo
         For Each item In Encoding.GetEncodings()
-            Dim e As Encoding = item.GetEncoding()
             If item.DisplayName = encodingName Then
                 Return item.CodePage
             End If
@@ -828,7 +819,6 @@ Public Class InteropConvert
     ''' When no encoding has this code page, the function returns Nothing.
     ''' </summary>
     Public Function GetNameFromCodePage(ByVal codePage As Integer) As String
-        Dim iResult As Integer = 0
         Dim item As EncodingInfo
         For Each item In Encoding.GetEncodings()
             If item.CodePage = codePage Then
@@ -846,7 +836,6 @@ Public Class InteropConvert
         Dim j As Integer = 0
         Dim item As EncodingInfo
         For Each item In Encoding.GetEncodings()
-            Dim e As Encoding = item.GetEncoding()
             If Not item.DisplayName.Contains("IBM") Then
                 myStrings(j) = item.DisplayName
                 j = j + 1
@@ -934,7 +923,6 @@ Public Class InteropConvert
         ' There is one entry per "p" element anywhere in the document, in document order. CueIn or
         ' CueOut stays Nothing when its attribute is missing.
         Dim subtitles(SubtitleNodes.Count - 1) As SUBTITLE
-        Dim prevTime As String = ""
         Dim subIndex As Integer = 0
 
         For Each xNode As XmlNode In SubtitleNodes
@@ -1031,7 +1019,6 @@ Public Class InteropConvert
 
         Dim SubtitleNodes As XmlNodeList = xmlDoc.GetElementsByTagName("tt:p")
         Dim subtitles(SubtitleNodes.Count - 1) As SUBTITLE
-        Dim prevTime As String = ""
         Dim subIndex As Integer = 0
 
         For Each xNode As XmlNode In SubtitleNodes
@@ -1080,12 +1067,8 @@ Public Class InteropConvert
     ''' </summary>
     Private Sub ReadSpan(ByRef sb As System.Text.StringBuilder, ByVal innerNode As XmlNode, ByVal styles() As theStyles)
         Dim hasItalic As Boolean = False
-        Dim hasColour As Boolean = False
-        Dim hasBold As Boolean = False
         Dim typeItalic As XmlNode
         Dim typeStyle As XmlNode
-        Dim typeColour As XmlNode
-        Dim typeBold As XmlNode
 
         If innerNode.Attributes IsNot Nothing Then
             typeItalic = innerNode.Attributes.GetNamedItem("tts:fontStyle")
@@ -1100,18 +1083,6 @@ Public Class InteropConvert
                 hasItalic = GetStyleItalic(typeStyle.Value, styles)
                 If hasItalic Then
                     sb.Append("<")
-                End If
-            End If
-            typeColour = innerNode.Attributes.GetNamedItem("tts:color")
-            If typeColour IsNot Nothing Then
-                If typeColour.Value.Length > 0 Then
-                    hasColour = True
-                End If
-            End If
-            typeBold = innerNode.Attributes.GetNamedItem("tts:fontWeight")
-            If typeBold IsNot Nothing Then
-                If typeBold.Value = "bold" Then
-                    hasBold = True
                 End If
             End If
         End If
@@ -1267,7 +1238,6 @@ Public Class InteropConvert
     Private tsk As Task
     Private m_backupRootFolder As String
     Private m_numDays As Integer
-    Private m_totalFolders As Integer
 
     Private Function OldFoldersExist() As Integer
         Dim backupFolder As DirectoryInfo = Nothing
@@ -1301,7 +1271,6 @@ Public Class InteropConvert
         Dim dateNow As Date = Today.Date
         Dim maxDelta As TimeSpan = TimeSpan.FromDays(m_numDays)
         Dim delta As TimeSpan
-        Dim iCount As Integer = 1
 
         For Each folder As String In Directory.GetDirectories(m_backupRootFolder)
             backupFolder = New DirectoryInfo(folder)
@@ -1312,7 +1281,6 @@ Public Class InteropConvert
                 ' OldFoldersExist, so CheckOldBackups with the same arguments predicts which
                 ' folders go. Unlike the count, an error here is not caught and ends the task.
                 backupFolder.Delete(True)
-                iCount += 1
             End If
         Next
     End Sub
