@@ -26,8 +26,8 @@ Friend Module ActiveXControlHelpers
     ''' <summary>
     ''' Runs the leave-and-validate step for the control itself when it loses focus.
     ''' </summary>
-    Friend Sub HandleFocus(ByVal ctl As UserControl)
-        DirectCast(ctl, InteropConvert).ValidationHandler(ctl, EventArgs.Empty)
+    Friend Sub HandleFocus(ByVal ctl As InteropConvert)
+        ctl.ValidationHandler(ctl, EventArgs.Empty)
     End Sub
 
 End Module

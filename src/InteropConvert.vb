@@ -609,8 +609,8 @@ Public Class InteropConvert
 
                             ' Greek characters not considered here - need to be unicode versions
                             ' Also needed a hack for !Greek which appears as !Ã Have added Chr(161) manually
-                            If CStr(prevChar) <> " " _
-                            AndAlso CStr(prevChar) <> "-" _
+                            If prevChar <> " " _
+                            AndAlso prevChar <> "-" _
                             AndAlso prevChar <> Chr(CHARSET_GREEK) Then
                                 line = line.Remove(iCurrentPosition, 1).Insert(iCurrentPosition, " <")
                             End If
@@ -638,16 +638,16 @@ Public Class InteropConvert
                             ' it, the character before it is not '-', and the next one is not a
                             ' space, punctuation mark or quote. In "<Hi>you" the '>' is at 3 of 7
                             ' and gets a space; in "<Hi>ok" it is at 3 of 6 and does not.
-                            If CStr(line.Chars(iCurrentPosition - 1)) <> "-" _
-                            AndAlso CStr(thisChar) <> " " _
-                            AndAlso CStr(thisChar) <> "," _
-                            AndAlso CStr(thisChar) <> "." _
-                            AndAlso CStr(thisChar) <> "?" _
-                            AndAlso CStr(thisChar) <> "!" _
-                            AndAlso CStr(thisChar) <> "-" _
-                            AndAlso CStr(thisChar) <> ";" _
-                            AndAlso CStr(thisChar) <> ":" _
-                            AndAlso CStr(thisChar) <> "'" _
+                            If line.Chars(iCurrentPosition - 1) <> "-" _
+                            AndAlso thisChar <> " " _
+                            AndAlso thisChar <> "," _
+                            AndAlso thisChar <> "." _
+                            AndAlso thisChar <> "?" _
+                            AndAlso thisChar <> "!" _
+                            AndAlso thisChar <> "-" _
+                            AndAlso thisChar <> ";" _
+                            AndAlso thisChar <> ":" _
+                            AndAlso thisChar <> "'" _
                             AndAlso thisChar <> Chr(34) Then
                                 ' After "> " replaces '>', position iCurrentPosition + 1 holds the
                                 ' new space, so resuming at + 2 steps over it.
