@@ -317,11 +317,11 @@ Public Class InteropConvert
         If text = Nothing Then Return ""
         If text.Length = 0 Then Return ""
 
-        ' CharsetToCodepage(0) is 1252, so here each input character is read as a Windows-1252
+        ' CHARSET_WESTERN maps to 1252, so here each input character is read as a Windows-1252
         ' byte, not through the system code page used by CharsetTextToUnicode and
         ' CodepageToUnicode. Those bytes are then decoded as the charset.
-        Dim encDefault As System.Text.Encoding = System.Text.Encoding.GetEncoding(CharsetToCodepage(0))
-        Dim westernBytes As Byte() = encDefault.GetBytes(text)
+        Dim encWestern As System.Text.Encoding = System.Text.Encoding.GetEncoding(CharsetToCodepage(CHARSET_WESTERN))
+        Dim westernBytes As Byte() = encWestern.GetBytes(text)
 
         Dim encCharset As System.Text.Encoding = System.Text.Encoding.GetEncoding(CharsetToCodepage(encoding))
         Dim utf8bytes As Byte() = System.Text.Encoding.Convert(encCharset, System.Text.Encoding.UTF8, westernBytes)
