@@ -257,11 +257,11 @@ Public Class InteropConvert
 
         If text = Nothing Then Return ""
 
-        Dim encUnicode As System.Text.Encoding = System.Text.Encoding.Default
+        Dim encDefault As System.Text.Encoding = System.Text.Encoding.Default
         Dim encCharset As System.Text.Encoding = System.Text.Encoding.GetEncoding(CharsetToCodepage(encoding))
 
-        Dim unicodeBytes As Byte() = encUnicode.GetBytes(text)
-        Return encCharset.GetString(unicodeBytes)
+        Dim defaultBytes As Byte() = encDefault.GetBytes(text)
+        Return encCharset.GetString(defaultBytes)
     End Function
 
     ''' <summary>
@@ -340,8 +340,8 @@ Public Class InteropConvert
         If text.Length = 0 Then Return ""
 
         Dim encCharset As System.Text.Encoding = System.Text.Encoding.GetEncoding(CharsetToCodepage(encoding))
-        Dim asciiTextBytes As Byte() = System.Text.Encoding.Default.GetBytes(text)
-        Dim convertedBytes As Byte() = System.Text.Encoding.Convert(encCharset, System.Text.Encoding.Unicode, asciiTextBytes)
+        Dim defaultBytes As Byte() = System.Text.Encoding.Default.GetBytes(text)
+        Dim convertedBytes As Byte() = System.Text.Encoding.Convert(encCharset, System.Text.Encoding.Unicode, defaultBytes)
         Return System.Text.Encoding.Unicode.GetString(convertedBytes)
     End Function
 
@@ -546,7 +546,7 @@ Public Class InteropConvert
         ' outside markers, gives False; "<Hi>" CRLF "<there>" gives True.
         Dim aStr() As String = szInput.Split(New Char() {Microsoft.VisualBasic.Chr(13)}, System.StringSplitOptions.None)
         Dim line As String
-        Dim iRet As Boolean = True
+        Dim result As Boolean = True
 
         For Each line In aStr
             line = line.Trim()
@@ -554,14 +554,14 @@ Public Class InteropConvert
                AndAlso line.EndsWith(">") Then
                 If line.Substring(1, Len(line) - 2).Contains("<") _
                 Or line.Substring(1, Len(line) - 2).Contains(">") Then
-                    iRet = False
+                    result = False
                 End If
             Else
                 Return False
             End If
         Next
 
-        Return iRet
+        Return result
     End Function
 
     ''' <summary>
@@ -575,11 +575,11 @@ Public Class InteropConvert
             Return szInput
         End If
 
-        Dim iRet As String
+        Dim result As String
         Dim thisChar As Char
         Dim prevChar As Char
         Dim iIndex As Integer
-        Dim iLen As Integer
+        Dim linesWritten As Integer
         Dim iCurrentPosition As Integer
 
         Dim aStr() As String
@@ -591,7 +591,7 @@ Public Class InteropConvert
         Try
             aStr = szInput.Split(New Char() {Microsoft.VisualBasic.Chr(13)}, StringSplitOptions.None)
             total = aStr.Length
-            iRet = ""
+            result = ""
 
             For Each line In aStr
                 line = line.Trim()
@@ -661,13 +661,13 @@ Public Class InteropConvert
                     Loop
                 End If
 
-                ' iLen counts the lines written so far, so CRLF goes between lines and never after
-                ' the last one.
-                iLen = iLen + 1
-                iRet &= line & IIf(iLen < total, Chr(13) & Chr(10), "")
+                ' linesWritten counts the lines written so far, so CRLF goes between lines and never
+                ' after the last one.
+                linesWritten = linesWritten + 1
+                result &= line & IIf(linesWritten < total, Chr(13) & Chr(10), "")
             Next
 
-            AddItalicSpace = iRet
+            AddItalicSpace = result
         Catch ex As Exception
             ' Revert to what we had at start
             AddItalicSpace = szInput
@@ -943,7 +943,7 @@ Public Class InteropConvert
                 subtitles(subIndex).vAlign = "after"
             End If
 
-            ' Ensure that there are alwasy entries in the align fields
+            ' Ensure that there are always entries in the align fields
             If subtitles(subIndex).hAlign = "" Then subtitles(subIndex).hAlign = "center"
             ' Comparing with "" is also True for Nothing, so a region that matches but has no
             ' textAlign or displayAlign attribute also gets these defaults.
@@ -1038,7 +1038,7 @@ Public Class InteropConvert
                 subtitles(subIndex).hAlign = "center"
                 subtitles(subIndex).vAlign = "after"
             End If
-            ' Ensure that there are alwasy entries in the align fields
+            ' Ensure that there are always entries in the align fields
             If subtitles(subIndex).hAlign = "" Then subtitles(subIndex).hAlign = "center"
             If subtitles(subIndex).vAlign = "" Then subtitles(subIndex).vAlign = "after"
             For Each aNode As XmlNode In xNode.ChildNodes
@@ -1159,8 +1159,8 @@ Public Class InteropConvert
         End Try
         Dim checkItalics As New List(Of Boolean)
         For Each xNode As XmlNode In xmlDoc.DocumentElement.SelectNodes("Layout/LayoutItem")
-            Dim iItalic As XmlNode = xNode.SelectSingleNode("FontItalic")
-            If iItalic IsNot Nothing AndAlso iItalic.InnerText = "1" Then
+            Dim fontItalic As XmlNode = xNode.SelectSingleNode("FontItalic")
+            If fontItalic IsNot Nothing AndAlso fontItalic.InnerText = "1" Then
                 checkItalics.Add(True)
             Else
                 checkItalics.Add(False)
@@ -1175,12 +1175,12 @@ Public Class InteropConvert
         For Each xNode As XmlNode In xmlDoc.DocumentElement.SelectNodes("Subtitle/SubtitleItem")
             Dim fullText As New StringBuilder()
             For Each tNode As XmlNode In xNode.SelectSingleNode("Text").ChildNodes
-                Dim itval As Integer
+                Dim layoutIndex As Integer
                 ' When layoutindex is missing or not a whole number, italicCheck keeps the value
                 ' set for the previous item.
                 If xNode.Attributes("layoutindex") IsNot Nothing Then
-                    If Int32.TryParse(xNode.Attributes("layoutindex").InnerText, itval) Then
-                        If itval >= 0 AndAlso itval < checkItalics.Count AndAlso checkItalics(itval) = True Then
+                    If Int32.TryParse(xNode.Attributes("layoutindex").InnerText, layoutIndex) Then
+                        If layoutIndex >= 0 AndAlso layoutIndex < checkItalics.Count AndAlso checkItalics(layoutIndex) = True Then
                             italicCheck = True
                         Else
                             italicCheck = False
@@ -1285,7 +1285,7 @@ Public Class InteropConvert
         Next
     End Sub
 
-#Region "Audit Properties"
+#Region "Shortcut Properties"
 
     Public ReadOnly Property ShortcutCount() As Integer
         Get
@@ -1354,7 +1354,7 @@ Public Class InteropConvert
 
 #End Region
 
-#Region "Audit Methods"
+#Region "Shortcut Methods"
 
 
     ''' <summary>
