@@ -253,9 +253,8 @@ Public Class InteropConvert
     ''' character.
     ''' </summary>
     Public Function CharsetTextToUnicode(ByVal text As String, ByVal encoding As Integer) As String
-        If Len(text) = 0 Then Return ""
-
         If text = Nothing Then Return ""
+        If text.Length = 0 Then Return ""
 
         Dim encDefault As System.Text.Encoding = System.Text.Encoding.Default
         Dim encCharset As System.Text.Encoding = System.Text.Encoding.GetEncoding(CharsetToCodepage(encoding))
